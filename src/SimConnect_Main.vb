@@ -455,7 +455,7 @@ Public Class SimConnect_Main
     Private Sub fsx_simconnect_OnRecvSimobjectData(ByVal sender As SimConnect, ByVal data As SIMCONNECT_RECV_SIMOBJECT_DATA)
 
         Select Case data.dwRequestID
-            Case SimConnectEnums.DATA_REQUESTS.REQUEST_1
+            Case SimConnectEnums.DATA_REQUESTS.REQUEST_GENERAL
                 Dim objstruct As New SimConnectStructs.Struct1
                 ' Each reply carries one struct in dwData(0), and it must match the definition
                 ' registered for its request ID.
@@ -468,7 +468,7 @@ Public Class SimConnect_Main
                     RaiseEvent simConnected(mConnected)
                 End If
 
-            Case SimConnectEnums.DATA_REQUESTS.REQUEST_2
+            Case SimConnectEnums.DATA_REQUESTS.REQUEST_INSTRUMENTS
                 Dim objstruct As New SimConnectStructs.Struct3
                 objstruct = CType(CType(data.dwData(0), Object), SimConnectStructs.Struct3)
                 RaiseEvent sendInstrumentData(objstruct)
@@ -476,7 +476,7 @@ Public Class SimConnect_Main
                 ' latitude such as 47.123456 keeps roughly five decimals.
                 mAlt = CSng(objstruct.indicatedAltitude)
 
-            Case SimConnectEnums.DATA_REQUESTS.REQUEST_3
+            Case SimConnectEnums.DATA_REQUESTS.REQUEST_ENVIRONMENT
                 Dim objstruct As New SimConnectStructs.Struct5
                 objstruct = CType(CType(data.dwData(0), Object), SimConnectStructs.Struct5)
                 RaiseEvent sendEnvironmentData(objstruct)
@@ -484,13 +484,13 @@ Public Class SimConnect_Main
                 mLong = CSng(objstruct.longitude)
 
 
-            Case SimConnectEnums.DATA_REQUESTS.REQUEST_5
+            Case SimConnectEnums.DATA_REQUESTS.REQUEST_COMMS
                 Dim objstruct As New SimConnectStructs.Struct9
                 objstruct = CType(CType(data.dwData(0), Object), SimConnectStructs.Struct9)
                 RaiseEvent sendCommsData(objstruct)
 
 
-            Case SimConnectEnums.DATA_REQUESTS.REQUEST_GETCONTROLS
+            Case SimConnectEnums.DATA_REQUESTS.REQUEST_CONTROLS
                 Me.SimpleControls = CType(CType(data.dwData(0), Object), SimConnectStructs.Struct18)
 
 
@@ -665,7 +665,7 @@ Public Class SimConnect_Main
 
         Select Case CType(data.uEventID, SimConnectEnums.EVENT_ID)
 
-            Case SimConnectEnums.EVENT_ID.EVENT_POSITION_CHANGED
+            Case SimConnectEnums.EVENT_ID.EVENT_LOCATIONCHANGED
 
                 RaiseEvent LocationChanged()
 
@@ -776,7 +776,7 @@ Public Class SimConnect_Main
 
         ' Roll is only written when both ailerons are within 0.001 of neutral, so the pilot's own
         ' roll input is not overridden. A wakeTurbulence value of True forces the write.
-        ' SimpleControls comes from REQUEST_GETCONTROLS replies and stays all zero until the first
+        ' SimpleControls comes from REQUEST_CONTROLS replies and stays all zero until the first
         ' one arrives.
         If (Math.Abs(Me.SimpleControls.aileronLeftDeflection) <= 0.001 And Math.Abs(Me.SimpleControls.aileronRightDeflection) <= 0.001) Or wakeTurbulence = True Then
 
@@ -1017,6 +1017,10 @@ Public Class SimConnect_Main
     End Sub
 
     Private Sub mSimconnectComms_sendData(ByVal value As String) Handles mSimconnectComms.sendData
+        RaiseEvent sendSimconnectMessage(value)
+    End Sub
+
+    Private Sub mSimconnectOtherAicraft_sendData(ByVal value As String) Handles mSimconnectOtherAicraft.sendData
         RaiseEvent sendSimconnectMessage(value)
     End Sub
 
