@@ -133,10 +133,7 @@ Public Class SimConnectStructs
 		Public ATCMODEL As String
 		Public SimOnGround As Boolean
 		Public GroundVelocity As Single
-		''' <summary>
-		''' A single byte. With Pack:=1, every later field starts at an odd offset.
-		''' </summary>
-		Public SurfaceType As Byte
+		Public SurfaceType As Integer
 		Public SlewActive As Boolean
 		Public EngineType As Integer
 		Public EngineNumber As Integer
@@ -245,8 +242,8 @@ Public Class SimConnectStructs
 		Public comreceiveall As Boolean
 		Public com1transmit As Boolean
 		Public com2transmit As Boolean
-		Public com1status As Byte
-		Public com2status As Byte
+		Public com1status As Integer
+		Public com2status As Integer
 	End Structure
 
 	'Heading, Pitch and bank

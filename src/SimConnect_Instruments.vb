@@ -1,7 +1,7 @@
 Imports Microsoft.FlightSimulator.SimConnect
 ''' <summary>
-''' Registers the Struct3 and Struct18 definitions, starts their periodic requests and reports
-''' progress through sendData.
+''' Registers the Struct3 and Struct18 definitions and the rotations that Struct18 guards, starts the
+''' periodic requests and reports progress through sendData.
 ''' </summary>
 Public Class SimConnect_Instruments
 	Public Event sendData(ByVal value As String)
@@ -31,6 +31,10 @@ Public Class SimConnect_Instruments
 		fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.Struct18, "RUDDER DEFLECTION", "Radians", SIMCONNECT_DATATYPE.FLOAT64, 0.0F, SimConnect.SIMCONNECT_UNUSED)
 		fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.Struct18, "ELEVATOR DEFLECTION", "Radians", SIMCONNECT_DATATYPE.FLOAT64, 0.0F, SimConnect.SIMCONNECT_UNUSED)
 		fsx_simconnect.RegisterDataDefineStruct(Of SimConnectStructs.Struct18)(SimConnectEnums.DEFINITIONS.Struct18)
+		' The rotations that SimConnect_Main writes while these controls are at neutral.
+		fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.Struct15, "ROTATION VELOCITY BODY X", "radians per second", SIMCONNECT_DATATYPE.FLOAT64, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+		fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.Struct16, "ROTATION VELOCITY BODY Y", "radians per second", SIMCONNECT_DATATYPE.FLOAT64, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+		fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.Struct10, "ROTATION VELOCITY BODY Z", "radians per second", SIMCONNECT_DATATYPE.FLOAT64, 0.0F, SimConnect.SIMCONNECT_UNUSED)
 	End Sub
 
 	Friend Sub RequestData(fsx_simconnect As SimConnect)

@@ -6,8 +6,8 @@ Public Class SimConnect_Wx_Main
     Friend Sub RegisterAmbient(ByVal fsx_simconnect As SimConnect)
         ' Fields must be added in the same order as Struct12's layout, since the struct is
         ' registered against this definition.
-        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.Struct12, "AMBIENT WIND VELOCITY", "knots", SIMCONNECT_DATATYPE.FLOAT64, 0.0F, SimConnect.SIMCONNECT_UNUSED)
-        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.Struct12, "AMBIENT WIND VELOCITY", "degrees", SIMCONNECT_DATATYPE.FLOAT64, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.Struct12, "AMBIENT WIND DIRECTION", "degrees", SIMCONNECT_DATATYPE.INT32, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.Struct12, "AMBIENT WIND VELOCITY", "knots", SIMCONNECT_DATATYPE.INT32, 0.0F, SimConnect.SIMCONNECT_UNUSED)
         fsx_simconnect.RegisterDataDefineStruct(Of SimConnectStructs.Struct12)(SimConnectEnums.DEFINITIONS.Struct12)
     End Sub
 
