@@ -110,8 +110,11 @@ Public Class SimConnectEnums
         KEY_HEADING_BUG_DEC
     End Enum
 
+    ''' <summary>
+    ''' Client event IDs share one number space, so this follows EVENT_ID's last member (34).
+    ''' </summary>
     Enum GENERAL_EVENTS
-        KEY_REFRESH_SCENERY
+        KEY_REFRESH_SCENERY = 35
     End Enum
 
     Enum LIGHT_STATES

@@ -71,7 +71,7 @@ Public Class SimConnect_Main
 
 
     Private Sub mTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles mTimer.Tick
-
+        Recieve()
     End Sub
 
     Private Sub getSimConnectVersion()
@@ -252,6 +252,10 @@ Public Class SimConnect_Main
         If Me.fsx_simconnect IsNot Nothing Then
 
             Me.fsx_simconnect.MapClientEventToSimEvent(SimConnectEnums.GENERAL_EVENTS.KEY_REFRESH_SCENERY, "REFRESH_SCENERY")
+            Me.fsx_simconnect.MapClientEventToSimEvent(SimConnectEnums.EVENT_ID.EVENT_TIME_YEAR_SET, "ZULU_YEAR_SET")
+            Me.fsx_simconnect.MapClientEventToSimEvent(SimConnectEnums.EVENT_ID.EVENT_TIME_DAY_SET, "ZULU_DAY_SET")
+            Me.fsx_simconnect.MapClientEventToSimEvent(SimConnectEnums.EVENT_ID.EVENT_TIME_HOUR_SET, "ZULU_HOURS_SET")
+            Me.fsx_simconnect.MapClientEventToSimEvent(SimConnectEnums.EVENT_ID.EVENT_TIME_MINUTE_SET, "ZULU_MINUTES_SET")
 
         End If
 
@@ -299,9 +303,9 @@ Public Class SimConnect_Main
                     Case SimConnect_Failures.enFailures.FAILURE_CORE_SIM_FAILURE_BRAKES
                         fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_TOTAL_BRAKE_FAILURE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
                     Case SimConnect_Failures.enFailures.FAILURE_CORE_SIM_FAILURE_PITOT
-                        fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_STATIC_PORT_BLOCKAGE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
-                    Case SimConnect_Failures.enFailures.FAILURE_CORE_SIM_FAILURE_STATIC
                         fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_PITOT_BLOCKAGE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
+                    Case SimConnect_Failures.enFailures.FAILURE_CORE_SIM_FAILURE_STATIC
+                        fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_STATIC_PORT_BLOCKAGE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
                     Case SimConnect_Failures.enFailures.FAILURE_CORE_SIM_FAILURE_VACUUM
                         fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_VACUUM_FAILURE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
                     Case SimConnect_Failures.enFailures.FAILURE_MISC_SIM_FAILURE_LEDWARNINGPANEL
@@ -334,6 +338,9 @@ Public Class SimConnect_Main
         ' Menu and hotkey registration waits until the open message, when the session is
         ' confirmed.
         Register_Menu_Events()
+        If mCustomModeReq Then mSimconnectWx.SetModeCustom(fsx_simconnect)
+        MapClientEvents()
+        If mMapAircraftEvents Then MapAircraftClientEvents()
         mConnected = True
         RaiseEvent simConnected(mConnected)
     End Sub
@@ -1017,6 +1024,10 @@ Public Class SimConnect_Main
     End Sub
 
     Private Sub mSimconnectComms_sendData(ByVal value As String) Handles mSimconnectComms.sendData
+        RaiseEvent sendSimconnectMessage(value)
+    End Sub
+
+    Private Sub mSimconnectWx_sendData(ByVal value As String) Handles mSimconnectWx.sendData
         RaiseEvent sendSimconnectMessage(value)
     End Sub
 
