@@ -86,9 +86,9 @@ Public Class SimConnect
         If Not Known(DefineID) Then Return
         Dim request = ToId(RequestID), define = ToId(DefineID)
         Post(Sub()
+                 Dim latitude = Convert.ToDouble(World.Value(World.User, "PLANE LATITUDE")), longitude = Convert.ToDouble(World.Value(World.User, "PLANE LONGITUDE"))
                  For Each aircraft In {World.User}.Concat(World.Others).ToList()
-                     Dim d = World.Distance(Convert.ToDouble(World.Value(World.User, "PLANE LATITUDE")), Convert.ToDouble(World.Value(World.User, "PLANE LONGITUDE")),
-                                            Convert.ToDouble(World.Value(aircraft, "PLANE LATITUDE")), Convert.ToDouble(World.Value(aircraft, "PLANE LONGITUDE")))
+                     Dim d = World.Distance(latitude, longitude, Convert.ToDouble(World.Value(aircraft, "PLANE LATITUDE")), Convert.ToDouble(World.Value(aircraft, "PLANE LONGITUDE")))
                      If d <= dwRadiusMeters Then RaiseEvent OnRecvSimobjectDataBytype(Me, New SIMCONNECT_RECV_SIMOBJECT_DATA_BYTYPE With {.dwRequestID = request, .dwData = {Read(aircraft, define)}})
                  Next
              End Sub)
