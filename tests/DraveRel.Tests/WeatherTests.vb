@@ -8,6 +8,12 @@ Public Class WeatherTests
         Connect()
     End Sub
 
+    Private Sub CreateSeattlePortlandAndBoeingField()
+        Sim.CreateStation("KSEA", "Seattle", 47.45, -122.31, 433)
+        Sim.CreateStation("KPDX", "Portland", 45.59, -122.6, 31)
+        Sim.CreateStation("KBFI", "Boeing Field", 47.53, -122.3, 21)
+    End Sub
+
     <Fact>
     Public Sub StationsAreCreatedAndDeletedAndAnUnknownOneIsRefused()
         Sim.CreateStation("KSEA", "Seattle", 47.45, -122.31, 433)
@@ -23,9 +29,7 @@ Public Class WeatherTests
 
     <Fact>
     Public Sub MetarsSentComeBackByStationAndByNearestPosition()
-        Sim.CreateStation("KSEA", "Seattle", 47.45, -122.31, 433)
-        Sim.CreateStation("KPDX", "Portland", 45.59, -122.6, 31)
-        Sim.CreateStation("KBFI", "Boeing Field", 47.53, -122.3, 21)
+        CreateSeattlePortlandAndBoeingField()
         Sim.SendWeather("KSEA 161153Z 18012KT 10SM FEW035 09/04 A3002")
         Sim.SendWeather("KPDX 161153Z 20008KT 10SM OVC020 11/07 A2998", 60)
 
@@ -59,9 +63,7 @@ Public Class WeatherTests
 
     <Fact>
     Public Sub CloudStateMarksTheCellOfEachCloudyStationInsideTheBox()
-        Sim.CreateStation("KSEA", "Seattle", 47.45, -122.31, 433)
-        Sim.CreateStation("KBFI", "Boeing Field", 47.53, -122.3, 21)
-        Sim.CreateStation("KPDX", "Portland", 45.59, -122.6, 31)
+        CreateSeattlePortlandAndBoeingField()
         Sim.SendWeather("KSEA 161153Z 18012KT 10SM BKN035 09/04 A3002")
         Sim.SendWeather("KBFI 161153Z 18012KT 10SM CLR 09/04 A3002")
         Sim.SendWeather("KPDX 161153Z 20008KT 10SM OVC020 11/07 A2998")
