@@ -123,12 +123,12 @@ Public Class SimConnectEnums
         Beacon = 2
         Landing = 4
         Taxi = 8
-        Strobe = 10
-        Panel = 20
-        Recognition = 40
-        Wing = 80
-        Logo = 100
-        Cabin = 200
+        Strobe = 16
+        Panel = 32
+        Recognition = 64
+        Wing = 128
+        Logo = 256
+        Cabin = 512
     End Enum
 
 End Class

@@ -101,6 +101,12 @@ Public Class AircraftDataTests
     End Sub
 
     <Fact>
+    Public Sub EachLightFlagHoldsItsOwnBitSoCombinedFlagsDecodeApart()
+        Assert.Equal(Enumerable.Range(0, 10).Select(Function(bit) 1 << bit),
+            [Enum].GetValues(GetType(SimConnectEnums.LIGHT_STATES)).Cast(Of Integer)().Where(Function(flag) flag <> 0))
+    End Sub
+
+    <Fact>
     Public Sub CameraMoveReachesTheWorldsCamera()
         Connect()
 
