@@ -34,18 +34,18 @@ Public Class SimConnect_ActivationContextHelper
 #End Region
 
 #Region "Windows API"
-    <DllImport("KERNEL32.dll", EntryPoint:="CreateActCtx")>
+    <DllImport("KERNEL32.dll", EntryPoint:="CreateActCtx", SetLastError:=True)>
     Private Shared Function CreateActCtx(ByRef context As ACTCTX) As IntPtr
     End Function
 
-    <DllImport("KERNEL32.dll", EntryPoint:="ActivateActCtx")>
+    <DllImport("KERNEL32.dll", EntryPoint:="ActivateActCtx", SetLastError:=True)>
     Private Shared Function ActivateActCtx(ByVal hActCtx As IntPtr, _
-    ByRef lpCookie As UInteger) As Boolean
+    ByRef lpCookie As IntPtr) As Boolean
     End Function
 
     <DllImport("KERNEL32.dll", EntryPoint:="DeactivateActCtx")>
     Private Shared Function DeactivateActCtx(ByVal dwFlags As UInteger, _
-    ByVal lpCookie As UInteger) As Boolean
+    ByVal lpCookie As IntPtr) As Boolean
     End Function
 
     <DllImport("KERNEL32.dll", EntryPoint:="ReleaseActCtx")>
@@ -74,7 +74,7 @@ Public Class SimConnect_ActivationContextHelper
 
     Public Sub Clear()
         ' Release the activation context when done.
-        If Not m_hActCtx.ToInt32 = 0 Then
+        If m_hActCtx <> IntPtr.Zero Then
             ReleaseActCtx(m_hActCtx)
             m_hActCtx = IntPtr.Zero
         End If
@@ -104,7 +104,11 @@ Public Class SimConnect_ActivationContextHelper
             ' Create the activation context.
             m_hActCtx = CreateActCtx(contextInfo)
 
-            ' True means the call did not throw. The returned handle value is not checked.
+            ' INVALID_HANDLE_VALUE (-1) means no context was made; no handle is kept then.
+            If m_hActCtx = New IntPtr(-1) Then
+                m_hActCtx = IntPtr.Zero
+                Return False
+            End If
             Return True
         Catch ex As Exception
             Return False
@@ -112,20 +116,20 @@ Public Class SimConnect_ActivationContextHelper
     End Function
 
     Public Function ActivateContext(ByRef dwError As UInteger) As IntPtr
-		' Actctx cookie is a ULONG_PTR, which may be at most
-		' 64-bits.  Actually, size of activation context is not that
-		' big, it will probably never use the 32nd bit, much less the
-		' 64th. So this is safe in practice in this case.
+		' Actctx cookie is a ULONG_PTR, pointer-sized, so it is kept
+		' in an IntPtr on 32-bit and 64-bit processes alike.
 		Dim ulpActCtx As IntPtr = IntPtr.Zero
 
 		Try
             ' Activate the activation context. Get the returning
             ' ulpActCtxt cookie which is a pointer to previous
             ' activation context.
-            ActivateActCtx(m_hActCtx, ulpActCtx)
+            If Not ActivateActCtx(m_hActCtx, ulpActCtx) Then dwError = CUInt(Marshal.GetLastWin32Error())
         Catch ex As Exception
+            dwError = CUInt(ex.HResult And &HFFFFFFFFL)
         End Try
-        ' This is the cookie DeactivateContext expects. It stays zero if activation threw.
+        ' This is the cookie DeactivateContext expects. It stays zero if activation failed, and
+        ' dwError then holds the Win32 error or the exception's HRESULT.
         Return ulpActCtx
     End Function
 
@@ -133,9 +137,7 @@ Public Class SimConnect_ActivationContextHelper
 
         Try
             ' Deactivate activation context
-            DeactivateActCtx(0, cookie)
-
-            Return True
+            Return DeactivateActCtx(0, cookie)
         Catch ex As Exception
             Return False
         End Try

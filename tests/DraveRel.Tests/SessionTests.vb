@@ -210,12 +210,13 @@ Public Class SessionTests
     End Sub
 
     <Fact>
-    Public Sub WithoutKernel32CreateContextAnswersFalseAndActivateContextAZeroCookie()
+    Public Sub WithoutKernel32CreateContextAnswersFalseAndActivateContextAZeroCookieWithItsError()
         Dim helper As New SimConnect_ActivationContextHelper
         Dim errorCode As UInteger
 
         Assert.False(helper.CreateContext("SimConnect.manifest", Path.GetTempPath(), errorCode))
         Assert.Equal(IntPtr.Zero, helper.ActivateContext(errorCode))
+        Assert.NotEqual(0UI, errorCode)
     End Sub
 
 End Class
