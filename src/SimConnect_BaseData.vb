@@ -67,7 +67,7 @@ Public Class SimConnect_BaseData
 
     End Sub
 
-    Friend Sub requestData(ByVal fsx_simconnect As SimConnect)
+    Friend Sub requestData(ByRef fsx_simconnect As SimConnect)
         Try
             ' This is the same one-second, no-limit request as the environment data, tagged
             ' REQUEST_GENERAL.
@@ -75,12 +75,15 @@ Public Class SimConnect_BaseData
 
         Catch ex As Exception
 
-            ' Only this error code produces a message. Any other exception is caught and dropped.
+            ' This error code means the simulator closed, and the caller's connection is cleared.
+            ' Any other exception is reported as a Sim Error.
             If InStr(ex.Message, "0xC000020D", CompareMethod.Text) > 0 Then
                 RaiseEvent sendData("SimConnect Msg: FSX closed while ASE Connected!")
                 If fsx_simconnect IsNot Nothing Then
                     fsx_simconnect = Nothing
                 End If
+            Else
+                RaiseEvent sendData("Sim Error: " & ex.Message)
             End If
 
         End Try

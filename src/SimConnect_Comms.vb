@@ -34,7 +34,7 @@ Public Class SimConnect_Comms
 
     End Sub
 
-    Friend Sub requestData(ByVal fsx_simconnect As SimConnect)
+    Friend Sub requestData(ByRef fsx_simconnect As SimConnect)
         Try
             ' The same one-second, no-limit request as the other data, tagged REQUEST_COMMS.
             fsx_simconnect.RequestDataOnSimObject(SimConnectEnums.DATA_REQUESTS.REQUEST_COMMS, SimConnectEnums.DEFINITIONS.Struct9, SimConnect.SIMCONNECT_OBJECT_ID_USER, SIMCONNECT_PERIOD.SECOND, SIMCONNECT_DATA_REQUEST_FLAG.DEFAULT, 0, 1, 0)
@@ -45,6 +45,8 @@ Public Class SimConnect_Comms
                 If fsx_simconnect IsNot Nothing Then
                     fsx_simconnect = Nothing
                 End If
+            Else
+                RaiseEvent sendData("Sim Error: " & ex.Message)
             End If
 
         End Try

@@ -57,7 +57,7 @@ Public Class SimConnect_Environment
 
     End Sub
 
-    Friend Sub RequestData(ByVal fsx_simconnect As SimConnect)
+    Friend Sub RequestData(ByRef fsx_simconnect As SimConnect)
 
         Try
 
@@ -68,20 +68,23 @@ Public Class SimConnect_Environment
 
         Catch ex As Exception
             ' Only a message containing this code, matched without regard to case, counts as the
-            ' simulator having closed. Any other exception ends the call with no message. Unlike
-            ' the other request subs, this one raises no sendData text.
+            ' simulator having closed, which clears the caller's connection. Any other exception
+            ' is reported as a Sim Error. Unlike the other request subs, this one raises no text
+            ' for the closed simulator.
             If InStr(ex.Message, "0xC000020D", CompareMethod.Text) > 0 Then
 
                 If fsx_simconnect IsNot Nothing Then
                     fsx_simconnect = Nothing
                 End If
 
+            Else
+                RaiseEvent sendData("Sim Error: " & ex.Message)
             End If
         End Try
 
     End Sub
 
-    Friend Sub RequestNearestWeather(ByVal fsx_simconnect As SimConnect, ByVal latitude As Single, ByVal longitude As Single, ByVal altitude As Single)
+    Friend Sub RequestNearestWeather(ByRef fsx_simconnect As SimConnect, ByVal latitude As Single, ByVal longitude As Single, ByVal altitude As Single)
         Try
             ' A request is sent only when both coordinates are nonzero. A position with latitude
             ' or longitude exactly 0, for example 0 and 12.5, gets no weather request.
@@ -101,6 +104,8 @@ Public Class SimConnect_Environment
                     fsx_simconnect = Nothing
                 End If
 
+            Else
+                RaiseEvent sendData("Sim Error: " & ex.Message)
             End If
         End Try
 

@@ -37,7 +37,7 @@ Public Class SimConnect_Instruments
 		fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.Struct10, "ROTATION VELOCITY BODY Z", "radians per second", SIMCONNECT_DATATYPE.FLOAT64, 0.0F, SimConnect.SIMCONNECT_UNUSED)
 	End Sub
 
-	Friend Sub RequestData(fsx_simconnect As SimConnect)
+	Friend Sub RequestData(ByRef fsx_simconnect As SimConnect)
 		Try
 			'Request Instrument Parmeters
 			fsx_simconnect.RequestDataOnSimObject(SimConnectEnums.DATA_REQUESTS.REQUEST_INSTRUMENTS, SimConnectEnums.DEFINITIONS.Struct3, SimConnect.SIMCONNECT_OBJECT_ID_USER, SIMCONNECT_PERIOD.SECOND, SIMCONNECT_DATA_REQUEST_FLAG.DEFAULT, 0, 1, 0)
@@ -48,13 +48,15 @@ Public Class SimConnect_Instruments
             ' This is raised only if both requests return without throwing.
             RaiseEvent sendData("SimConnect Msg: Data request sent ...")
 		Catch ex As System.Exception
-			' Only an exception whose message holds this code raises a message. Any other
-			' exception ends the call with no event.
+			' An exception whose message holds this code means the simulator closed, and the
+			' caller's connection is cleared. Any other exception is reported as a Sim Error.
 			If InStr(ex.Message, "0xC000020D", CompareMethod.Text) > 0 Then
                 RaiseEvent sendData("SimConnect Msg: FSX closed while XHangar Connected!")
 				If Not fsx_simconnect Is Nothing Then
 					fsx_simconnect = Nothing
 				End If
+			Else
+				RaiseEvent sendData("Sim Error: " & ex.Message)
 			End If
 		End Try
 

@@ -43,7 +43,7 @@ Public Class SimConnect_OtherAircraft
 
     End Sub
 
-    Friend Sub requestData(ByVal fsx_simconnect As SimConnect)
+    Friend Sub requestData(ByRef fsx_simconnect As SimConnect)
         Try
             ' One reply for each aircraft within 5000 metres of the user aircraft, tagged
             ' REQUEST_AIRCRAFT.
@@ -55,6 +55,8 @@ Public Class SimConnect_OtherAircraft
                 If fsx_simconnect IsNot Nothing Then
                     fsx_simconnect = Nothing
                 End If
+            Else
+                RaiseEvent sendData("Sim Error: " & ex.Message)
             End If
 
         End Try

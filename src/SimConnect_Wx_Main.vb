@@ -11,18 +11,20 @@ Public Class SimConnect_Wx_Main
         fsx_simconnect.RegisterDataDefineStruct(Of SimConnectStructs.Struct12)(SimConnectEnums.DEFINITIONS.Struct12)
     End Sub
 
-    Friend Sub RequestAmbient(ByVal fsx_simconnect As SimConnect)
+    Friend Sub RequestAmbient(ByRef fsx_simconnect As SimConnect)
         Try
             ' 5000 is the search radius in metres around the user aircraft.
             fsx_simconnect.RequestDataOnSimObjectType(SimConnectEnums.DATA_REQUESTS.REQUEST_AMBIENT, SimConnectEnums.DEFINITIONS.Struct12, 5000, SIMCONNECT_SIMOBJECT_TYPE.AIRCRAFT)
         Catch ex As Exception
-            ' Only this error code is reported, as the simulator having closed; any other
-            ' exception is swallowed without a message.
+            ' This error code is reported as the simulator having closed, and the caller's
+            ' connection is cleared; any other exception is reported as a Sim Error.
             If InStr(ex.Message, "0xC000020D", CompareMethod.Text) > 0 Then
                 RaiseEvent sendData("SimConnect Msg: FSX closed while this application was Connected!")
                 If fsx_simconnect IsNot Nothing Then
                     fsx_simconnect = Nothing
                 End If
+            Else
+                RaiseEvent sendData("Sim Error: " & ex.Message)
             End If
         End Try
     End Sub
