@@ -463,10 +463,9 @@ Public Class SimConnect_Main
 
         Select Case data.dwRequestID
             Case SimConnectEnums.DATA_REQUESTS.REQUEST_GENERAL
-                Dim objstruct As New SimConnectStructs.Struct1
                 ' Each reply carries one struct in dwData(0), and it must match the definition
                 ' registered for its request ID.
-                objstruct = CType(CType(data.dwData(0), Object), SimConnectStructs.Struct1)
+                Dim objstruct As SimConnectStructs.Struct1 = CType(data.dwData(0), SimConnectStructs.Struct1)
                 RaiseEvent sendGeneralData(objstruct)
                 ' Connected is also set from the first general data that carries a title, in case
                 ' the open message has not already set it.
@@ -476,29 +475,26 @@ Public Class SimConnect_Main
                 End If
 
             Case SimConnectEnums.DATA_REQUESTS.REQUEST_INSTRUMENTS
-                Dim objstruct As New SimConnectStructs.Struct3
-                objstruct = CType(CType(data.dwData(0), Object), SimConnectStructs.Struct3)
+                Dim objstruct As SimConnectStructs.Struct3 = CType(data.dwData(0), SimConnectStructs.Struct3)
                 RaiseEvent sendInstrumentData(objstruct)
                 ' These caches are Single, which keeps about seven significant digits, so a
                 ' latitude such as 47.123456 keeps roughly five decimals.
                 mAlt = CSng(objstruct.indicatedAltitude)
 
             Case SimConnectEnums.DATA_REQUESTS.REQUEST_ENVIRONMENT
-                Dim objstruct As New SimConnectStructs.Struct5
-                objstruct = CType(CType(data.dwData(0), Object), SimConnectStructs.Struct5)
+                Dim objstruct As SimConnectStructs.Struct5 = CType(data.dwData(0), SimConnectStructs.Struct5)
                 RaiseEvent sendEnvironmentData(objstruct)
                 mLat = CSng(objstruct.latitude)
                 mLong = CSng(objstruct.longitude)
 
 
             Case SimConnectEnums.DATA_REQUESTS.REQUEST_COMMS
-                Dim objstruct As New SimConnectStructs.Struct9
-                objstruct = CType(CType(data.dwData(0), Object), SimConnectStructs.Struct9)
+                Dim objstruct As SimConnectStructs.Struct9 = CType(data.dwData(0), SimConnectStructs.Struct9)
                 RaiseEvent sendCommsData(objstruct)
 
 
             Case SimConnectEnums.DATA_REQUESTS.REQUEST_CONTROLS
-                Me.SimpleControls = CType(CType(data.dwData(0), Object), SimConnectStructs.Struct18)
+                Me.SimpleControls = CType(data.dwData(0), SimConnectStructs.Struct18)
 
 
             Case Else
@@ -512,13 +508,11 @@ Public Class SimConnect_Main
 
         Select Case CType(data.dwRequestID, SimConnectEnums.DATA_REQUESTS)
             Case SimConnectEnums.DATA_REQUESTS.REQUEST_AIRCRAFT
-                Dim objStruct As New SimConnectStructs.Struct11
-                objStruct = CType(CType(data.dwData(0), Object), SimConnectStructs.Struct11)
+                Dim objStruct As SimConnectStructs.Struct11 = CType(data.dwData(0), SimConnectStructs.Struct11)
                 RaiseEvent sendLocalAC(objStruct)
 
             Case SimConnectEnums.DATA_REQUESTS.REQUEST_AMBIENT
-                Dim pStruct As New SimConnectStructs.Struct12
-                pStruct = CType(CType(data.dwData(0), Object), SimConnectStructs.Struct12)
+                Dim pStruct As SimConnectStructs.Struct12 = CType(data.dwData(0), SimConnectStructs.Struct12)
                 RaiseEvent sendAmbient(pStruct)
 
         End Select
@@ -538,13 +532,11 @@ Public Class SimConnect_Main
     Private Sub fsx_simconnect_OnRecvWxObs(ByVal sender As Microsoft.FlightSimulator.SimConnect.SimConnect, ByVal data As Microsoft.FlightSimulator.SimConnect.SIMCONNECT_RECV_WEATHER_OBSERVATION)
 
         Dim oWx As SimConnectStructs.StructWeather
-        Dim szMetar As String
 
         Select Case CType(data.dwRequestID, SimConnectEnums.DATA_REQUESTS)
             Case SimConnectEnums.DATA_REQUESTS.REQUEST_WEATHER
                 oWx = New SimConnectStructs.StructWeather
-                szMetar = data.szMetar
-                oWx.METAR_Str = szMetar
+                oWx.METAR_Str = data.szMetar
                 RaiseEvent sendWeatherData(oWx)
         End Select
 
@@ -745,16 +737,16 @@ Public Class SimConnect_Main
             mLights(mCount) = CInt((x And CLng(Math.Pow(2, mCount))) / (Math.Pow(2, mCount)))
         Next
 
-        value.navOn = IIf(mLights(0) <> 0, True, False)
-        value.beaconOn = IIf(mLights(1) <> 0, True, False)
-        value.landingOn = IIf(mLights(2) <> 0, True, False)
-        value.taxiOn = IIf(mLights(3) <> 0, True, False)
-        value.strobeOn = IIf(mLights(4) <> 0, True, False)
-        value.panelOn = IIf(mLights(5) <> 0, True, False)
-        value.recognitionOn = IIf(mLights(6) <> 0, True, False)
-        value.wingOn = IIf(mLights(7) <> 0, True, False)
-        value.logoOn = IIf(mLights(8) <> 0, True, False)
-        value.cabinOn = IIf(mLights(9) <> 0, True, False)
+        value.navOn = mLights(0) <> 0
+        value.beaconOn = mLights(1) <> 0
+        value.landingOn = mLights(2) <> 0
+        value.taxiOn = mLights(3) <> 0
+        value.strobeOn = mLights(4) <> 0
+        value.panelOn = mLights(5) <> 0
+        value.recognitionOn = mLights(6) <> 0
+        value.wingOn = mLights(7) <> 0
+        value.logoOn = mLights(8) <> 0
+        value.cabinOn = mLights(9) <> 0
 
 
     End Sub
@@ -779,20 +771,12 @@ Public Class SimConnect_Main
     ''' </summary>
     Public Sub SendRotationZ(ByVal s10 As SimConnectStructs.Struct10, ByVal wakeTurbulence As Boolean)
 
-        Dim s4 As SimConnectStructs.Struct10
-
         ' Roll is only written when both ailerons are within 0.001 of neutral, so the pilot's own
         ' roll input is not overridden. A wakeTurbulence value of True forces the write.
         ' SimpleControls comes from REQUEST_CONTROLS replies and stays all zero until the first
         ' one arrives.
         If (Math.Abs(Me.SimpleControls.aileronLeftDeflection) <= 0.001 And Math.Abs(Me.SimpleControls.aileronRightDeflection) <= 0.001) Or wakeTurbulence = True Then
-
-
-            s4 = New SimConnectStructs.Struct10
-
-            s4 = s10
-
-            fsx_simconnect.SetDataOnSimObject(SimConnectEnums.DEFINITIONS.Struct10, SimConnect.SIMCONNECT_OBJECT_ID_USER, 0, s4)
+            fsx_simconnect.SetDataOnSimObject(SimConnectEnums.DEFINITIONS.Struct10, SimConnect.SIMCONNECT_OBJECT_ID_USER, 0, s10)
         End If
 
 
@@ -800,18 +784,10 @@ Public Class SimConnect_Main
 
     Public Sub SendRotationX(ByVal s10 As SimConnectStructs.Struct15, ByVal wakeTurbulence As Boolean)
 
-        Dim s4 As SimConnectStructs.Struct15
-
         ' Unlike the 0.001 tolerance used for roll, the elevator must be exactly zero, because
         ' Double.Epsilon is the smallest positive Double. wakeTurbulence still forces the write.
         If Math.Abs(Me.SimpleControls.elevatorDeflection - 0) <= Double.Epsilon Or wakeTurbulence = True Then
-
-
-            s4 = New SimConnectStructs.Struct15
-
-            s4 = s10
-
-            fsx_simconnect.SetDataOnSimObject(SimConnectEnums.DEFINITIONS.Struct15, SimConnect.SIMCONNECT_OBJECT_ID_USER, 0, s4)
+            fsx_simconnect.SetDataOnSimObject(SimConnectEnums.DEFINITIONS.Struct15, SimConnect.SIMCONNECT_OBJECT_ID_USER, 0, s10)
         End If
 
 
@@ -819,16 +795,9 @@ Public Class SimConnect_Main
 
     Public Sub SendRotationY(ByVal s10 As SimConnectStructs.Struct16, ByVal wakeTurbulence As Boolean)
 
-        Dim s4 As SimConnectStructs.Struct16
-
         ' The same exact-zero test applies to the rudder as to the elevator.
         If Math.Abs(Me.SimpleControls.rudderDeflection - 0) <= Double.Epsilon Or wakeTurbulence = True Then
-
-            s4 = New SimConnectStructs.Struct16
-
-            s4 = s10
-
-            fsx_simconnect.SetDataOnSimObject(SimConnectEnums.DEFINITIONS.Struct16, SimConnect.SIMCONNECT_OBJECT_ID_USER, 0, s4)
+            fsx_simconnect.SetDataOnSimObject(SimConnectEnums.DEFINITIONS.Struct16, SimConnect.SIMCONNECT_OBJECT_ID_USER, 0, s10)
         End If
 
     End Sub
@@ -839,12 +808,7 @@ Public Class SimConnect_Main
     ''' </summary>
     Public Sub SendCameraMove(ByVal s10 As SimConnectStructs.Struct17)
 
-        Dim s17 As SimConnectStructs.Struct17
-        s17 = New SimConnectStructs.Struct17
-
-        s17 = s10
-
-        fsx_simconnect.CameraSetRelative6DOF(s17.DeltaX, s17.DeltaY, s17.DeltaZ, s17.RotationX, s17.RotationY, s17.RotationZ)
+        fsx_simconnect.CameraSetRelative6DOF(s10.DeltaX, s10.DeltaY, s10.DeltaZ, s10.RotationX, s10.RotationY, s10.RotationZ)
 
     End Sub
 
@@ -892,8 +856,7 @@ Public Class SimConnect_Main
 
     Public Sub SetLocation(ByVal lat As Double, ByVal lon As Double, ByVal alt As Double, ByVal hdg As Double, ByVal spd As Double, ByVal year As Integer, ByVal day As Integer, ByVal hour As Integer)
 
-        Dim locStruct As SimConnectStructs.LocationStruct
-        locStruct = New SimConnectStructs.LocationStruct
+        Dim locStruct As New SimConnectStructs.LocationStruct
 
         locStruct.latitude = lat
         locStruct.longitude = lon
