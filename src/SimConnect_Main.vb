@@ -287,31 +287,31 @@ Public Class SimConnect_Main
             Try
                 Select Case eventID
                     Case SimConnect_Failures.enFailures.FAILURE_CORE_SIM_FAILURE_ENGINE1
-                        ' Object 0 is the user aircraft. With GROUPID_IS_PRIORITY, the group
-                        ' argument is read as a priority rather than a notification group.
-                        fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_ENGINE1_FAILURE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
+                        ' With GROUPID_IS_PRIORITY, the group argument is read as a priority
+                        ' rather than a notification group.
+                        fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_ENGINE1_FAILURE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
                     Case SimConnect_Failures.enFailures.FAILURE_CORE_SIM_FAILURE_ENGINE2
-                        fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_ENGINE2_FAILURE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
+                        fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_ENGINE2_FAILURE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
                     Case SimConnect_Failures.enFailures.FAILURE_CORE_SIM_FAILURE_ENGINE3
-                        fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_ENGINE3_FAILURE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
+                        fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_ENGINE3_FAILURE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
                     Case SimConnect_Failures.enFailures.FAILURE_CORE_SIM_FAILURE_ENGINE4
-                        fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_ENGINE4_FAILURE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
+                        fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_ENGINE4_FAILURE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
                     Case SimConnect_Failures.enFailures.FAILURE_CORE_SIM_FAILURE_ELECTRICAL
-                        fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_ELECTRICAL_FAILURE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
+                        fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_ELECTRICAL_FAILURE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
                     Case SimConnect_Failures.enFailures.FAILURE_CORE_SIM_FAILURE_HYDRAULIC
-                        fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_HYDRAULIC_FAILURE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
+                        fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_HYDRAULIC_FAILURE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
                     Case SimConnect_Failures.enFailures.FAILURE_CORE_SIM_FAILURE_BRAKES
-                        fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_TOTAL_BRAKE_FAILURE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
+                        fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_TOTAL_BRAKE_FAILURE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
                     Case SimConnect_Failures.enFailures.FAILURE_CORE_SIM_FAILURE_PITOT
-                        fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_PITOT_BLOCKAGE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
+                        fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_PITOT_BLOCKAGE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
                     Case SimConnect_Failures.enFailures.FAILURE_CORE_SIM_FAILURE_STATIC
-                        fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_STATIC_PORT_BLOCKAGE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
+                        fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_STATIC_PORT_BLOCKAGE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
                     Case SimConnect_Failures.enFailures.FAILURE_CORE_SIM_FAILURE_VACUUM
-                        fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_VACUUM_FAILURE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
+                        fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_VACUUM_FAILURE, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
                     Case SimConnect_Failures.enFailures.FAILURE_MISC_SIM_FAILURE_LEDWARNINGPANEL
-                        fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_AIRCRAFT_EXIT, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
+                        fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_AIRCRAFT_EXIT, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
                     Case SimConnect_Failures.enFailures.FAILURE_MISC_SIM_FAILURE_TOGGLE_JETWAY
-                        fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_JETWAY, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
+                        fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, SimConnectEnums.AIRCRAFT_EVENTS.KEY_TOGGLE_JETWAY, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
                         ' This only mirrors the toggles sent from this method. It starts False and
                         ' is never read back from the simulator.
                         If mJetwayOpen = True Then
@@ -776,7 +776,7 @@ Public Class SimConnect_Main
         ' SimpleControls comes from REQUEST_CONTROLS replies and stays all zero until the first
         ' one arrives.
         If (Math.Abs(Me.SimpleControls.aileronLeftDeflection) <= 0.001 And Math.Abs(Me.SimpleControls.aileronRightDeflection) <= 0.001) Or wakeTurbulence = True Then
-            fsx_simconnect.SetDataOnSimObject(SimConnectEnums.DEFINITIONS.Struct10, SimConnect.SIMCONNECT_OBJECT_ID_USER, 0, s10)
+            fsx_simconnect.SetDataOnSimObject(SimConnectEnums.DEFINITIONS.Struct10, SimConnect.SIMCONNECT_OBJECT_ID_USER, SIMCONNECT_DATA_SET_FLAG.DEFAULT, s10)
         End If
 
 
@@ -787,7 +787,7 @@ Public Class SimConnect_Main
         ' Unlike the 0.001 tolerance used for roll, the elevator must be exactly zero, because
         ' Double.Epsilon is the smallest positive Double. wakeTurbulence still forces the write.
         If Math.Abs(Me.SimpleControls.elevatorDeflection - 0) <= Double.Epsilon Or wakeTurbulence = True Then
-            fsx_simconnect.SetDataOnSimObject(SimConnectEnums.DEFINITIONS.Struct15, SimConnect.SIMCONNECT_OBJECT_ID_USER, 0, s10)
+            fsx_simconnect.SetDataOnSimObject(SimConnectEnums.DEFINITIONS.Struct15, SimConnect.SIMCONNECT_OBJECT_ID_USER, SIMCONNECT_DATA_SET_FLAG.DEFAULT, s10)
         End If
 
 
@@ -797,7 +797,7 @@ Public Class SimConnect_Main
 
         ' The same exact-zero test applies to the rudder as to the elevator.
         If Math.Abs(Me.SimpleControls.rudderDeflection - 0) <= Double.Epsilon Or wakeTurbulence = True Then
-            fsx_simconnect.SetDataOnSimObject(SimConnectEnums.DEFINITIONS.Struct16, SimConnect.SIMCONNECT_OBJECT_ID_USER, 0, s10)
+            fsx_simconnect.SetDataOnSimObject(SimConnectEnums.DEFINITIONS.Struct16, SimConnect.SIMCONNECT_OBJECT_ID_USER, SIMCONNECT_DATA_SET_FLAG.DEFAULT, s10)
         End If
 
     End Sub
@@ -814,7 +814,7 @@ Public Class SimConnect_Main
 
     Public Sub SendTime(ByVal seconds As Integer)
         Try
-            fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.GENERAL_EVENTS.KEY_REFRESH_SCENERY, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
+            fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, SimConnectEnums.GENERAL_EVENTS.KEY_REFRESH_SCENERY, 0, SimConnectEnums.GROUP_ID.GROUP0, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
 
         Catch ex As Exception
             RaiseEvent sendSimconnectMessage("Sim Error: " & ex.Message)
@@ -874,17 +874,17 @@ Public Class SimConnect_Main
         ' A year of 1 skips all time setting. Minutes are always set to 0, so an hour of 14 gives
         ' 14:00.
         If year <> 1 Then
-            fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.EVENT_ID.EVENT_TIME_YEAR_SET, CUInt(year), SimConnectEnums.GROUP_ID.GROUP2, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
-            fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.EVENT_ID.EVENT_TIME_DAY_SET, CUInt(day), SimConnectEnums.GROUP_ID.GROUP2, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
-            fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.EVENT_ID.EVENT_TIME_HOUR_SET, CUInt(hour), SimConnectEnums.GROUP_ID.GROUP2, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
-            fsx_simconnect.TransmitClientEvent(0, SimConnectEnums.EVENT_ID.EVENT_TIME_MINUTE_SET, CUInt(minute), SimConnectEnums.GROUP_ID.GROUP2, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
+            fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, SimConnectEnums.EVENT_ID.EVENT_TIME_YEAR_SET, CUInt(year), SimConnectEnums.GROUP_ID.GROUP2, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
+            fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, SimConnectEnums.EVENT_ID.EVENT_TIME_DAY_SET, CUInt(day), SimConnectEnums.GROUP_ID.GROUP2, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
+            fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, SimConnectEnums.EVENT_ID.EVENT_TIME_HOUR_SET, CUInt(hour), SimConnectEnums.GROUP_ID.GROUP2, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
+            fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, SimConnectEnums.EVENT_ID.EVENT_TIME_MINUTE_SET, CUInt(minute), SimConnectEnums.GROUP_ID.GROUP2, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
 
         End If
 
 
 
         ' The position and speed are written after the time events, with pitch and bank zeroed.
-        fsx_simconnect.SetDataOnSimObject(SimConnectEnums.DEFINITIONS.LocationStuct, SimConnect.SIMCONNECT_OBJECT_ID_USER, 0, locStruct)
+        fsx_simconnect.SetDataOnSimObject(SimConnectEnums.DEFINITIONS.LocationStuct, SimConnect.SIMCONNECT_OBJECT_ID_USER, SIMCONNECT_DATA_SET_FLAG.DEFAULT, locStruct)
 
         ' The simulator is left paused after the move.
         fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, SimConnectEnums.EVENT_ID.EVENT_PAUSE_ON, &HFFFFFFFFUI, SimConnectEnums.GROUP_ID.GROUP3, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
