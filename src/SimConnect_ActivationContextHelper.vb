@@ -17,7 +17,7 @@ Public Class SimConnect_ActivationContextHelper
         Public cbSize As Integer
         Public dwFlags As UInteger
         Public lpSource As String
-        Public wProcessorSArchitecture As UShort
+        Public wProcessorArchitecture As UShort
         Public wLangId As UShort
         Public lpAssemblyDirectory As String
         Public lpResourceName As String

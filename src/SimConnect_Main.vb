@@ -44,7 +44,7 @@ Public Class SimConnect_Main
     Private WithEvents mSimconnectEnvironment As New SimConnect_Environment
     Private WithEvents mSimconnectWx As New SimConnect_Wx_Main
     Private WithEvents mSimconnectComms As New SimConnect_Comms
-    Private WithEvents mSimconnectOtherAicraft As New SimConnect_OtherAircraft
+    Private WithEvents mSimconnectOtherAircraft As New SimConnect_OtherAircraft
 
     Dim mLat As Single = 0
     Dim mLong As Single = 0
@@ -52,7 +52,7 @@ Public Class SimConnect_Main
     Dim mPaused As Boolean = False
     Dim mJetwayOpen As Boolean = False
 
-    Dim stationsRegsitered As Boolean
+    Dim stationsRegistered As Boolean
     Dim mConnected As Boolean
 
     Dim mSimConnectVersion As String
@@ -199,7 +199,7 @@ Public Class SimConnect_Main
         mSimconnectComms.RegisterCommDataDefs(fsx_simconnect)
 
         'Other Aircraft Mapping ...
-        mSimconnectOtherAicraft.RegisterOtherAircraft(fsx_simconnect)
+        mSimconnectOtherAircraft.RegisterOtherAircraft(fsx_simconnect)
 
         ' The event IDs given here must match the Case values in fsx_simconnect_OnReceiveEvent and
         ' fsx_simconnect_OnReceiveEventFilename. FlightPlanActivated arrives through the filename
@@ -893,7 +893,7 @@ Public Class SimConnect_Main
 
     '**************** Other Weather Before ***************
     Public Sub Request_LocalAC()
-        mSimconnectOtherAicraft.requestData(fsx_simconnect)
+        mSimconnectOtherAircraft.requestData(fsx_simconnect)
     End Sub
 
     Public Sub Request_Ambient()
@@ -994,7 +994,7 @@ Public Class SimConnect_Main
         RaiseEvent sendSimconnectMessage(value)
     End Sub
 
-    Private Sub mSimconnectOtherAicraft_sendData(ByVal value As String) Handles mSimconnectOtherAicraft.sendData
+    Private Sub mSimconnectOtherAircraft_sendData(ByVal value As String) Handles mSimconnectOtherAircraft.sendData
         RaiseEvent sendSimconnectMessage(value)
     End Sub
 
