@@ -974,27 +974,7 @@ Public Class SimConnect_Main
     ''' <summary>
     ''' Messages from the sub-components are forwarded through the one sendSimconnectMessage event.
     ''' </summary>
-    Private Sub mSimconnectBaseData_sendData(ByVal value As String) Handles mSimconnectBaseData.sendData
-        RaiseEvent sendSimconnectMessage(value)
-    End Sub
-
-    Private Sub mSimconnectEnvironment_sendData(ByVal value As String) Handles mSimconnectEnvironment.sendData
-        RaiseEvent sendSimconnectMessage(value)
-    End Sub
-
-    Private Sub mSimconnectInstruments_sendData(ByVal value As String) Handles mSimconnectInstruments.sendData
-        RaiseEvent sendSimconnectMessage(value)
-    End Sub
-
-    Private Sub mSimconnectComms_sendData(ByVal value As String) Handles mSimconnectComms.sendData
-        RaiseEvent sendSimconnectMessage(value)
-    End Sub
-
-    Private Sub mSimconnectWx_sendData(ByVal value As String) Handles mSimconnectWx.sendData
-        RaiseEvent sendSimconnectMessage(value)
-    End Sub
-
-    Private Sub mSimconnectOtherAircraft_sendData(ByVal value As String) Handles mSimconnectOtherAircraft.sendData
+    Private Sub mSimconnectComponents_sendData(ByVal value As String) Handles mSimconnectBaseData.sendData, mSimconnectEnvironment.sendData, mSimconnectInstruments.sendData, mSimconnectComms.sendData, mSimconnectWx.sendData, mSimconnectOtherAircraft.sendData
         RaiseEvent sendSimconnectMessage(value)
     End Sub
 
